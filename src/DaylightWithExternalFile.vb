@@ -1322,11 +1322,6 @@ NoDitchFill2:
             ' number of slope links to draw. It is 0 when no step was stored, and then no points
             ' are added.
             iStepCounter = iStepCounter - 1
-            ' bFlagBenchHasBeenCreated is passed as the bench flags and bFlagDaylightHasBench as
-            ' the ditch flags. bFlagDaylightHasBench is set True only where a ditch's points were
-            ' added for a step.
-            AddCodeForPointAndLink(corridorState, iStepCounter, dHorzArray, dVertArray, bFlagBenchHasBeenCreated, bFlagDaylightHasBench, eFilOrCut)
-
             '*Record parameters of ConfigFile into corridorstate.
             iParamsLong.Add("Side", iSide)
             ' Like Side above, these store the values this run used, after any defaults were
@@ -1336,6 +1331,11 @@ NoDitchFill2:
             iParamsLong.Add("PlaceLinedMaterial", lPlaceLinedMaterial)
             iParamsDouble.Add("MaterialThickness", dMaterialThickness)
             iParamsString.Add("MaterialName", sMaterialName)
+
+            ' bFlagBenchHasBeenCreated is passed as the bench flags and bFlagDaylightHasBench as
+            ' the ditch flags. bFlagDaylightHasBench is set True only where a ditch's points were
+            ' added for a step.
+            AddCodeForPointAndLink(corridorState, iStepCounter, dHorzArray, dVertArray, bFlagBenchHasBeenCreated, bFlagDaylightHasBench, eFilOrCut)
         End If
     End Sub
 
