@@ -618,10 +618,10 @@ Public Class DaylightWithExternalFile
                                 dTempPoint3D.Offset = dHorzArray((UBound(dHorzArray)) - 1) + oOriginPoint.Offset
                                 Try
                                     '* check whichever is belong to current layer or previous layer respectively.
-                                    If jIndex = 1 Then
-                                        ' jIndex - 1 is the previous step's file row. With jIndex
-                                        ' still 1 there is no earlier row, so row 1's slope is
-                                        ' used.
+                                    If iStepCounter > jIndex Then
+                                        ' The previous step used row jIndex - 1, unless isInfinity
+                                        ' has been repeating the last row: then iStepCounter has
+                                        ' passed jIndex and the previous step used row jIndex.
                                         oDaylightPoint = corridorState.IntersectSurface(herringboneTargetSurfaceolyID, alignmentObjectID, dTempPoint3D, (Not (iSide = 1)), SAParamFromFile(1).CutOrFillSlope(jIndex))
                                     Else
                                         oDaylightPoint = corridorState.IntersectSurface(herringboneTargetSurfaceolyID, alignmentObjectID, dTempPoint3D, (Not (iSide = 1)), SAParamFromFile(1).CutOrFillSlope(jIndex - 1))
@@ -985,7 +985,7 @@ NoDitch:
                                 dTempPoint3D.Elevation = dVertArray((UBound(dVertArray)) - 1) + oOriginPoint.Elevation
                                 dTempPoint3D.Offset = dHorzArray((UBound(dHorzArray)) - 1) + oOriginPoint.Offset
                                 Try
-                                    If jIndex = 1 Then
+                                    If iStepCounter > jIndex Then
                                         oDaylightPoint = corridorState.IntersectSurface(herringboneTargetSurfaceolyID, alignmentObjectID, dTempPoint3D, (Not (iSide = 1)), -SAParamFromFile(2).CutOrFillSlope(jIndex))
                                     Else
                                         oDaylightPoint = corridorState.IntersectSurface(herringboneTargetSurfaceolyID, alignmentObjectID, dTempPoint3D, (Not (iSide = 1)), -SAParamFromFile(2).CutOrFillSlope(jIndex - 1))

@@ -152,6 +152,18 @@ Public Class DaylightWithExternalFileTests
         Assert.Equal({"Daylight", "Daylight" & section, "E"}, host.State.Points(7).Codes)
     End Sub
 
+    <Theory>
+    <InlineData("Cut", 112.3, 1)>
+    <InlineData("Fill", 87.7, -1)>
+    Public Sub InfinityRollbackExtendsTheRepeatedLastRowAtItsOwnSlope(section As String, groundElevation As Double, up As Double)
+        ' Row 2 (slope 2) repeats; a further repeat would rise only 0.3, so the step from (10, 9) runs on at slope 2.
+        Dim host As Host = Draw(ConfigFile(section & " True 2 0.5 False 1" & vbLf & "3 1 2 0 False 0 0 0 0 0 """" """" """" """" """"" & vbLf &
+                                           "3 2 1 0 False 0 0 0 0 0 """" """" """" """" """"" & vbLf &
+                                           If(section = "Cut", FillSection, CutSection)), groundElevation)
+
+        Assert.Equal({(0.0, 0.0), (3.0, 3 * up), (5.0, 3 * up), (6.5, 6 * up), (7.5, 6 * up), (9.0, 9 * up), (10.0, 9 * up), (11.65, 12.3 * up)}, host.Points())
+    End Sub
+
     <Fact>
     Public Sub FixedSlopeOptionGradesTheLastStretch()
         Dim host As Host = Draw(ConfigFile(CutSection.Replace("Cut False 3 0.5 False 1", "Cut False 3 0.5 True 0.5") & FillSection), 110)
