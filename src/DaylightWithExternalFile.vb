@@ -161,13 +161,13 @@ Public Class DaylightWithExternalFile
         '*---------------------------------------------
         '* Get parameters from the specified file
         '*---------------------------------------------
-        If Not (sFilePath <> SAParamFromFile(1).ConfigFileName _
-            Or Not IO.File.GetLastWriteTimeUtc(sFilePath).Equals(SAParamFromFile(1).ConfigFileLastWriteTimeUtc)) _
+        If Not (sFilePath <> SAParamFromFile(1).ConfigFileName OrElse Not IO.File.Exists(sFilePath) _
+            OrElse Not IO.File.GetLastWriteTimeUtc(sFilePath).Equals(SAParamFromFile(1).ConfigFileLastWriteTimeUtc)) _
             OrElse ReadParamsFromFile(sFilePath, corridorState) Then
             ' This block runs only when the file settings can be used. The same path with the same
             ' last-write time reuses the cached values; any other path or a different write time
-            ' calls ReadParamsFromFile. Plain Or evaluates both sides, so the write time is read
-            ' even when the path already differs. If the read fails nothing at all is drawn and no
+            ' calls ReadParamsFromFile, and so does a path that names no existing file, whose write
+            ' time is not read. If the read fails nothing at all is drawn and no
             ' parameters are written back. The cache is Shared, so instances naming different
             ' files reparse every time the path alternates.
             Const dummyArray1Size As Integer = 11
@@ -2225,10 +2225,10 @@ NoDitchFill2:
         Dim lineNumber As Integer = 1
         Dim totalLineNum As Integer = 1
 
-        ' Only an existing path with a .txt extension is parsed. Plain And evaluates both tests. A
-        ' wrong extension is reported before a missing file, so a missing path with another
-        ' extension gets the file-type error.
-        If Len(Dir(filePath)) <> 0 And (Path.GetExtension(filePath) = ".txt") Then
+        ' Only an existing file with a .txt extension, in any case, is parsed. Plain And evaluates
+        ' both tests. A wrong extension is reported before a missing file, so a missing path with
+        ' another extension gets the file-type error.
+        If IO.File.Exists(filePath) And (LCase(Path.GetExtension(filePath)) = ".txt") Then
             '-------------------
             Dim sATxtConfigFileParser As SATxtConfigFileParser = New C3DChnStockSubassemblies.SATxtConfigFileParser(filePath, System.Text.Encoding.Default)
             ' Fields on each line are split on spaces, and the file is decoded with the system
@@ -2250,9 +2250,9 @@ NoDitchFill2:
                 Utilities.RecordError(corridorState, Runtime.CorridorError.NoError, String.Format(My.Resources.Resources.CUT_FILL_PARAM_ERROR, lineNumber, totalLineNum), "DaylightWithExternalFile")
             End If
             '-------------------
-        ElseIf (Path.GetExtension(filePath) <> ".txt") Then
+        ElseIf (LCase(Path.GetExtension(filePath)) <> ".txt") Then
             Utilities.RecordError(corridorState, Runtime.CorridorError.NoError, My.Resources.Resources.CONFIG_FILE_TYPE_ERROR, "DaylightWithExternalFile")
-        ElseIf Len(Dir(filePath)) = 0 Then
+        ElseIf Not IO.File.Exists(filePath) Then
             Utilities.RecordError(corridorState, Runtime.CorridorError.NoError, My.Resources.Resources.CONFIG_FILE_NOT_FOUND, "DaylightWithExternalFile")
         End If
         Return isPassCheck
