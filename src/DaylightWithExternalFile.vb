@@ -13,8 +13,8 @@ Public Class DaylightWithExternalFile
 
     ''' <summary>
     ''' Selects which links get a lining shape. AddCodeForPointAndLink tests the stored value
-    ''' against 0 for every link type and against one matching member per type. So AllLinks lines
-    ''' daylight, bench and ditch links together, and None matches no test.
+    ''' against AllLinks for every link type and against one matching member per type. So AllLinks
+    ''' lines daylight, bench and ditch links together, and None matches no test.
     ''' </summary>
     Public Enum PlacedMaterialType As Long
         AllLinks = 0
@@ -906,7 +906,7 @@ NoDitch:
                 '*----------------------------------------------------
                 '* Fill situation
                 '*----------------------------------------------------
-            ElseIf eFilOrCut = 0 Then
+            ElseIf eFilOrCut = Utilities.FillOrCut.FillSituation Then
                 ' Fill mirrors the cut loop. Steps go down, daylight is searched with negated
                 ' slopes, and the loop stops once a step end is no longer above the surface or a
                 ' downward probe with slope -1.0E+13 meets nothing.
@@ -1567,7 +1567,7 @@ NoDitchFill2:
                 '=================
                 'Material link or shape creation.
                 'Offset should be double here.
-                If (lPlaceLinedMaterial = 0 Or lPlaceLinedMaterial = PlacedMaterialType.DaylightLinks) Then
+                If (lPlaceLinedMaterial = PlacedMaterialType.AllLinks Or lPlaceLinedMaterial = PlacedMaterialType.DaylightLinks) Then
                     ' Lining under a slope link. The cut offset goes outward (+dSide) and the fill
                     ' offset toward the road (-dSide), both dropping by yOffset. This keeps the
                     ' lining below the slope on either side.
@@ -1647,7 +1647,7 @@ NoDitchFill2:
                         End If
 
                         'Offset should be double here.
-                        If (lPlaceLinedMaterial = 0 Or lPlaceLinedMaterial = PlacedMaterialType.BenchLinks) Then
+                        If (lPlaceLinedMaterial = PlacedMaterialType.AllLinks Or lPlaceLinedMaterial = PlacedMaterialType.BenchLinks) Then
                             Dim xOffset As Double = 0.0
                             Dim yOffset As Double = 0.0
                             CalcMaterialXYOffset(oLinkPointArray, dMaterialThickness, xOffset, yOffset)
@@ -1713,7 +1713,7 @@ NoDitchFill2:
                             oNewLink.Codes.Add(sLinkCode(5, 0))
 
                             'Offset should be double here.
-                            If (lPlaceLinedMaterial = 0 Or lPlaceLinedMaterial = PlacedMaterialType.DitchLinks) Then
+                            If (lPlaceLinedMaterial = PlacedMaterialType.AllLinks Or lPlaceLinedMaterial = PlacedMaterialType.DitchLinks) Then
                                 Dim xOffset As Double = 0.0
                                 Dim yOffset As Double = 0.0
 
@@ -1758,7 +1758,7 @@ NoDitchFill2:
                             oNewLink.Codes.Add(sLinkCode(5, 0))
 
                             'Offset should be double here.
-                            If (lPlaceLinedMaterial = 0 Or lPlaceLinedMaterial = PlacedMaterialType.DitchLinks) Then
+                            If (lPlaceLinedMaterial = PlacedMaterialType.AllLinks Or lPlaceLinedMaterial = PlacedMaterialType.DitchLinks) Then
                                 Dim xOffset As Double = 0.0
                                 Dim yOffset As Double = 0.0
 
@@ -1856,7 +1856,7 @@ NoDitchFill2:
                             '--
 
                             'Offset should be double here.
-                            If (lPlaceLinedMaterial = 0 Or lPlaceLinedMaterial = PlacedMaterialType.DitchLinks) Then
+                            If (lPlaceLinedMaterial = PlacedMaterialType.AllLinks Or lPlaceLinedMaterial = PlacedMaterialType.DitchLinks) Then
                                 Dim xOffset As Double = 0.0
                                 Dim yOffset As Double = 0.0
 
@@ -1938,7 +1938,7 @@ NoDitchFill2:
                             oNewLink.Codes.Add(sLinkCode(1, 0))
                             oNewLink.Codes.Add(sLinkCode(5, 0))
 
-                            If (lPlaceLinedMaterial = 0 Or lPlaceLinedMaterial = PlacedMaterialType.DitchLinks) Then
+                            If (lPlaceLinedMaterial = PlacedMaterialType.AllLinks Or lPlaceLinedMaterial = PlacedMaterialType.DitchLinks) Then
                                 Dim xOffset As Double = 0.0
                                 Dim yOffset As Double = 0.0
 
@@ -1980,7 +1980,7 @@ NoDitchFill2:
                             oNewLink.Codes.Add(sLinkCode(8, 0))
                             oNewLink.Codes.Add(sLinkCode(1, 0))
                             oNewLink.Codes.Add(sLinkCode(5, 0))
-                            If (lPlaceLinedMaterial = 0 Or lPlaceLinedMaterial = PlacedMaterialType.DitchLinks) Then
+                            If (lPlaceLinedMaterial = PlacedMaterialType.AllLinks Or lPlaceLinedMaterial = PlacedMaterialType.DitchLinks) Then
                                 Dim xOffset As Double = 0.0
                                 Dim yOffset As Double = 0.0
 
@@ -2034,7 +2034,7 @@ NoDitchFill2:
                             oNewLink.Codes.Add(sLinkCode(5, 0))
 
 
-                            If (lPlaceLinedMaterial = 0 Or lPlaceLinedMaterial = PlacedMaterialType.DitchLinks) Then
+                            If (lPlaceLinedMaterial = PlacedMaterialType.AllLinks Or lPlaceLinedMaterial = PlacedMaterialType.DitchLinks) Then
                                 Dim xOffset As Double = 0.0
                                 Dim yOffset As Double = 0.0
 
@@ -2132,7 +2132,7 @@ NoDitchFill2:
                             Next
                         End If
                         'Offset should be double here.
-                        If (lPlaceLinedMaterial = 0 Or lPlaceLinedMaterial = PlacedMaterialType.BenchLinks) Then
+                        If (lPlaceLinedMaterial = PlacedMaterialType.AllLinks Or lPlaceLinedMaterial = PlacedMaterialType.BenchLinks) Then
                             Dim xOffset As Double = 0.0
                             Dim yOffset As Double = 0.0
                             CalcMaterialXYOffset(oLinkPointArray, dMaterialThickness, xOffset, yOffset)

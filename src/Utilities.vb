@@ -5,9 +5,6 @@ Imports Autodesk.AutoCAD.DatabaseServices
 ''' </summary>
 Public NotInheritable Class Utilities
 
-    ''' <summary>
-    ''' FillSituation must stay 0: DaylightWithExternalFile tests its fill branch against 0.
-    ''' </summary>
     Public Enum FillOrCut
         FillSituation = 0
         CutSituation = 1
