@@ -2291,15 +2291,14 @@ NoDitchFill2:
                 intersectionPoint.Elevation = (slp * intersectionPoint.Offset) + b
                 returnvalue = True
             Else
-                Dim k2 As Double = k
-                Dim b2 As Double = (point3.Elevation - k2 * point3.Offset)
+                Dim b2 As Double = (point3.Elevation - k * point3.Offset)
 
                 ' Exact comparison, so only identical slopes count as parallel.
-                If slp = k2 Then
+                If slp = k Then
                     'Parallel lines, Do not intersect
                     returnvalue = False
                 Else
-                    intersectionPoint.Offset = ((b2 - b) / (slp - k2)) 'offset of intersection
+                    intersectionPoint.Offset = ((b2 - b) / (slp - k)) 'offset of intersection
                     intersectionPoint.Elevation = (slp * intersectionPoint.Offset) + b
                     returnvalue = True
                 End If
