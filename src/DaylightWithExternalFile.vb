@@ -170,13 +170,13 @@ Public Class DaylightWithExternalFile
             ' time is not read. If the read fails nothing at all is drawn and no
             ' parameters are written back. The cache is Shared, so instances naming different
             ' files reparse every time the path alternates.
-            Const dummyArray1Size As Integer = 11
-            Const dummyArray2Size As Integer = 8
+            Const lastPointCodeRow As Integer = 11
+            Const lastLinkCodeRow As Integer = 8
 
             ' The code tables are used from row 1. Column 0 holds the main code and column 1 a
             ' second code for the same item; row 0 stays empty.
-            Dim sPointCode(dummyArray1Size, 1) As String
-            Dim sLinkCode(dummyArray2Size, 1) As String
+            Dim sPointCode(lastPointCodeRow, 1) As String
+            Dim sLinkCode(lastLinkCodeRow, 1) As String
             FillCodesFromTable(sPointCode, sLinkCode)
 
 
@@ -464,11 +464,11 @@ Public Class DaylightWithExternalFile
             '##########################################################
             'In template mode, get actual input parameter from parent
             '##########################################################
-            Dim herringboneTargetSurfaceolyID As ObjectId
+            Dim targetSurfaceID As ObjectId
             Try
                 ' The surface comes from the TargetDTM logical name. If it is not mapped, a
                 ' warning is recorded and this station draws nothing.
-                herringboneTargetSurfaceolyID = iParamsSurface.Value("TargetDTM")
+                targetSurfaceID = iParamsSurface.Value("TargetDTM")
             Catch
                 corridorState.RecordError(Runtime.CorridorError.LogicalNameNotFound, Runtime.CorridorErrorLevel.Warning, _
                                           "Logical Name: 'TargetDTM'", _
@@ -482,18 +482,18 @@ Public Class DaylightWithExternalFile
             Dim eFilOrCut As Utilities.FillOrCut = Utilities.FillOrCut.UndefinedSituation
             ' The origin's position against the surface decides cut or fill for the whole side;
             ' the loops below never switch between them.
-            If (corridorState.IsAboveSurface(herringboneTargetSurfaceolyID, alignmentObjectID, oOriginPoint)) Then
+            If (corridorState.IsAboveSurface(targetSurfaceID, alignmentObjectID, oOriginPoint)) Then
                 eFilOrCut = Utilities.FillOrCut.FillSituation
             Else
                 eFilOrCut = Utilities.FillOrCut.CutSituation
             End If
 
             ' Both flag arrays are indexed by iStepCounter and grow by one slot per completed
-            ' step. bFlagDaylightHasBench is set True only where a ditch's points were added for
+            ' step. bFlagDaylightHasDitch is set True only where a ditch's points were added for
             ' that step. bFlagBenchHasBeenCreated is set True only where the step's bench width
             ' was non-zero.
-            Dim bFlagDaylightHasBench(1) As Boolean
-            bFlagDaylightHasBench(0) = False
+            Dim bFlagDaylightHasDitch(1) As Boolean
+            bFlagDaylightHasDitch(0) = False
             Dim bFlagBenchHasBeenCreated(1) As Boolean
 
             ' iStepCounter counts drawn steps while jIndex tracks the file row; the two drift
@@ -515,8 +515,8 @@ Public Class DaylightWithExternalFile
                 'progressively searching for an intersection with the target surface.
                 Dim jIndex As Integer = 1
                 'Loop the range of file line until reach the end of cut section.
-                Do Until (corridorState.IsAboveSurface(herringboneTargetSurfaceolyID, alignmentObjectID, oPoint) Or _
-                          (corridorState.IntersectSurface(herringboneTargetSurfaceolyID, alignmentObjectID, oPoint, (Not (iSide = 1)), 1.0E+13) Is Nothing))
+                Do Until (corridorState.IsAboveSurface(targetSurfaceID, alignmentObjectID, oPoint) Or _
+                          (corridorState.IntersectSurface(targetSurfaceID, alignmentObjectID, oPoint, (Not (iSide = 1)), 1.0E+13) Is Nothing))
                     '*------------------------------------------------------------------------
                     '* Get min height of cut batter
                     '*------------------------------------------------------------------------
@@ -557,7 +557,7 @@ Public Class DaylightWithExternalFile
                     'If point is above surface again, check next cutting layer
                     'if reach the last cutting layer and isInfinity is true, then using current last layer and search until check intercect point with target surface.
                     'isIntercect can not found when point is above target surface and no intersect with adjacent links
-                    If corridorState.IsAboveSurface(herringboneTargetSurfaceolyID, alignmentObjectID, oPoint) Or iStepCounter = SAParamFromFile(1).StepNum And SAParamFromFile(1).isInfinity = False Then
+                    If corridorState.IsAboveSurface(targetSurfaceID, alignmentObjectID, oPoint) Or iStepCounter = SAParamFromFile(1).StepNum And SAParamFromFile(1).isInfinity = False Then
 
                         '*------------------------------------------------------------------------
                         'If IsActualDaylightUseFixedSlope is false, intersting with latest point instead of actual daylight point basing on fixed slope
@@ -572,7 +572,7 @@ Public Class DaylightWithExternalFile
                                 ' daylight point overwrites the reserved end slot rather than
                                 ' adding one. A thrown exception and a Nothing result are both
                                 ' treated as no intersection.
-                                oDaylightPoint = corridorState.IntersectSurface(herringboneTargetSurfaceolyID, alignmentObjectID, dTempPoint3D, (Not (iSide = 1)), SAParamFromFile(1).CutOrFillSlope(jIndex))
+                                oDaylightPoint = corridorState.IntersectSurface(targetSurfaceID, alignmentObjectID, dTempPoint3D, (Not (iSide = 1)), SAParamFromFile(1).CutOrFillSlope(jIndex))
                             Catch ex As Exception
                                 oDaylightPoint = Nothing
                             End Try
@@ -591,7 +591,7 @@ Public Class DaylightWithExternalFile
                             If iStepCounter <> 1 AndAlso Math.Abs(oDaylightPoint.Elevation - dTempPoint3D.Elevation) < dMinCutHeight Then
                                 'check whether we encounter ditch with bench or not.
                                 '*Yes
-                                If bFlagDaylightHasBench(iStepCounter - 1) = False And bFlagBenchHasBeenCreated(iStepCounter - 1) = True Then
+                                If bFlagDaylightHasDitch(iStepCounter - 1) = False And bFlagBenchHasBeenCreated(iStepCounter - 1) = True Then
                                     'remove all ditch point and daylight point
                                     ReDim Preserve dHorzArray(UBound(dHorzArray) - 2)
                                     ' Slots dropped from the end of the arrays. Bench without
@@ -601,7 +601,7 @@ Public Class DaylightWithExternalFile
                                     ' remains ends on the previous slope's end point, which the
                                     ' new daylight point then overwrites.
                                     ReDim Preserve dVertArray(UBound(dVertArray) - 2)
-                                ElseIf bFlagDaylightHasBench(iStepCounter - 1) = True And bFlagBenchHasBeenCreated(iStepCounter - 1) = True Then
+                                ElseIf bFlagDaylightHasDitch(iStepCounter - 1) = True And bFlagBenchHasBeenCreated(iStepCounter - 1) = True Then
                                     'remove all bench point and daylight point
                                     ReDim Preserve dHorzArray(UBound(dHorzArray) - 5)
                                     ReDim Preserve dVertArray(UBound(dVertArray) - 5)
@@ -622,9 +622,9 @@ Public Class DaylightWithExternalFile
                                         ' The previous step used row jIndex - 1, unless isInfinity
                                         ' has been repeating the last row: then iStepCounter has
                                         ' passed jIndex and the previous step used row jIndex.
-                                        oDaylightPoint = corridorState.IntersectSurface(herringboneTargetSurfaceolyID, alignmentObjectID, dTempPoint3D, (Not (iSide = 1)), SAParamFromFile(1).CutOrFillSlope(jIndex))
+                                        oDaylightPoint = corridorState.IntersectSurface(targetSurfaceID, alignmentObjectID, dTempPoint3D, (Not (iSide = 1)), SAParamFromFile(1).CutOrFillSlope(jIndex))
                                     Else
-                                        oDaylightPoint = corridorState.IntersectSurface(herringboneTargetSurfaceolyID, alignmentObjectID, dTempPoint3D, (Not (iSide = 1)), SAParamFromFile(1).CutOrFillSlope(jIndex - 1))
+                                        oDaylightPoint = corridorState.IntersectSurface(targetSurfaceID, alignmentObjectID, dTempPoint3D, (Not (iSide = 1)), SAParamFromFile(1).CutOrFillSlope(jIndex - 1))
                                     End If
                                 Catch ex As Exception
                                     oDaylightPoint = Nothing
@@ -645,7 +645,7 @@ Public Class DaylightWithExternalFile
                             ' bench or ditch slots after the daylight point, including the ones
                             ' just removed. The counter then moves one past the final step, which
                             ' the decrement after the loops undoes.
-                            bFlagDaylightHasBench(iStepCounter) = False
+                            bFlagDaylightHasDitch(iStepCounter) = False
                             bFlagBenchHasBeenCreated(iStepCounter) = False
                             iStepCounter = iStepCounter + 1
                         Else
@@ -657,7 +657,7 @@ Public Class DaylightWithExternalFile
                                 ' With IsActualDaylightUseFixedSlope set, the last stretch uses
                                 ' the section's ActualDaylightFixedSlope instead of the row's own
                                 ' slope, projected from the same step start.
-                                oDaylightPoint = corridorState.IntersectSurface(herringboneTargetSurfaceolyID, alignmentObjectID, dTempPoint3D, (Not (iSide = 1)), SAParamFromFile(1).ActualDaylightFixedSlope)
+                                oDaylightPoint = corridorState.IntersectSurface(targetSurfaceID, alignmentObjectID, dTempPoint3D, (Not (iSide = 1)), SAParamFromFile(1).ActualDaylightFixedSlope)
                             Catch ex As Exception
                                 oDaylightPoint = Nothing
                             End Try
@@ -679,11 +679,11 @@ Public Class DaylightWithExternalFile
                             ' removed.
                             If iStepCounter <> 1 AndAlso Math.Abs(oDaylightPoint.Elevation - dTempPoint3D.Elevation) < dMinCutHeight Then
 
-                                If bFlagDaylightHasBench(iStepCounter - 1) = False And bFlagBenchHasBeenCreated(iStepCounter - 1) = True Then
+                                If bFlagDaylightHasDitch(iStepCounter - 1) = False And bFlagBenchHasBeenCreated(iStepCounter - 1) = True Then
                                     '* remove all ditch point and daylight point
                                     ReDim Preserve dHorzArray(UBound(dHorzArray) - 2)
                                     ReDim Preserve dVertArray(UBound(dVertArray) - 2)
-                                ElseIf bFlagDaylightHasBench(iStepCounter - 1) = True And bFlagBenchHasBeenCreated(iStepCounter - 1) = True Then
+                                ElseIf bFlagDaylightHasDitch(iStepCounter - 1) = True And bFlagBenchHasBeenCreated(iStepCounter - 1) = True Then
                                     '* remove all bench point and daylight point
                                     ReDim Preserve dHorzArray(UBound(dHorzArray) - 5)
                                     ReDim Preserve dVertArray(UBound(dVertArray) - 5)
@@ -700,7 +700,7 @@ Public Class DaylightWithExternalFile
                                     ' The extended previous step uses the fixed slope too, unlike
                                     ' the other branch, which switches back to the previous row's
                                     ' slope.
-                                    oDaylightPoint = corridorState.IntersectSurface(herringboneTargetSurfaceolyID, alignmentObjectID, dTempPoint3D, (Not (iSide = 1)), SAParamFromFile(1).ActualDaylightFixedSlope)
+                                    oDaylightPoint = corridorState.IntersectSurface(targetSurfaceID, alignmentObjectID, dTempPoint3D, (Not (iSide = 1)), SAParamFromFile(1).ActualDaylightFixedSlope)
                                 Catch ex As Exception
                                     oDaylightPoint = Nothing
                                 End Try
@@ -715,7 +715,7 @@ Public Class DaylightWithExternalFile
                                 End If
                             End If
 
-                            bFlagDaylightHasBench(iStepCounter) = False
+                            bFlagDaylightHasDitch(iStepCounter) = False
                             bFlagBenchHasBeenCreated(iStepCounter) = False
                             iStepCounter = iStepCounter + 1
 
@@ -754,11 +754,11 @@ Public Class DaylightWithExternalFile
                             ' If the bench end is above ground, the bench line meets the surface
                             ' before its end. That crossing becomes the daylight and the cut ends
                             ' on the bench, with no ditch.
-                            If corridorState.IsAboveSurface(herringboneTargetSurfaceolyID, alignmentObjectID, oPoint) Then
+                            If corridorState.IsAboveSurface(targetSurfaceID, alignmentObjectID, oPoint) Then
                                 '* If the new, second point is above surface,
                                 '* calculate intersection with daylight
                                 Try
-                                    oDaylightPoint = corridorState.IntersectSurface(herringboneTargetSurfaceolyID, alignmentObjectID, dTempPoint3D, (Not (iSide = 1)), SAParamFromFile(1).BenchSlope(jIndex))
+                                    oDaylightPoint = corridorState.IntersectSurface(targetSurfaceID, alignmentObjectID, dTempPoint3D, (Not (iSide = 1)), SAParamFromFile(1).BenchSlope(jIndex))
                                 Catch ex As Exception
                                     oDaylightPoint = Nothing
                                 End Try
@@ -781,7 +781,7 @@ Public Class DaylightWithExternalFile
                                 dVertArray(UBound(dVertArray)) = oPoint.Elevation - oOriginPoint.Elevation
                                 ' The bench end is still below ground, so the bench keeps its full
                                 ' width and the cut carries on with the next row from its end.
-                                bFlagDaylightHasBench(iStepCounter) = False
+                                bFlagDaylightHasDitch(iStepCounter) = False
                                 'Create ditch code
                                 If SAParamFromFile(1).DitchExistence(jIndex) Then
                                     '-------------------------------------------------
@@ -879,7 +879,7 @@ Public Class DaylightWithExternalFile
                                     dVertArray(UBound(dVertArray) - 3) = newDitchBottomOut.Elevation - oOriginPoint.Elevation
                                     dHorzArray(UBound(dHorzArray)) = originalDitchOut.Offset - oOriginPoint.Offset
                                     dVertArray(UBound(dVertArray)) = originalDitchOut.Elevation - oOriginPoint.Elevation
-                                    bFlagDaylightHasBench(iStepCounter) = True
+                                    bFlagDaylightHasDitch(iStepCounter) = True
                                 End If
                             End If
 
@@ -895,9 +895,9 @@ NoDitch:
                         iStepCounter = iStepCounter + 1
                         ' One new flag slot per completed step keeps index iStepCounter valid on
                         ' the next pass; new slots start False.
-                        ReDim Preserve bFlagDaylightHasBench(UBound(bFlagDaylightHasBench) + 1)
+                        ReDim Preserve bFlagDaylightHasDitch(UBound(bFlagDaylightHasDitch) + 1)
                         ReDim Preserve bFlagBenchHasBeenCreated(UBound(bFlagBenchHasBeenCreated) + 1)
-                        bFlagDaylightHasBench(UBound(bFlagDaylightHasBench)) = False
+                        bFlagDaylightHasDitch(UBound(bFlagDaylightHasDitch)) = False
                         bFlagBenchHasBeenCreated(UBound(bFlagBenchHasBeenCreated)) = False
                     End If
 
@@ -913,8 +913,8 @@ NoDitch:
                 Dim jIndex As Integer = 1
                 '* Cyle until daylight with surface
 
-                Do Until (Not corridorState.IsAboveSurface(herringboneTargetSurfaceolyID, alignmentObjectID, oPoint) Or _
-                          (corridorState.IntersectSurface(herringboneTargetSurfaceolyID, alignmentObjectID, oPoint, (Not (iSide = 1)), -1.0E+13) Is Nothing))
+                Do Until (Not corridorState.IsAboveSurface(targetSurfaceID, alignmentObjectID, oPoint) Or _
+                          (corridorState.IntersectSurface(targetSurfaceID, alignmentObjectID, oPoint, (Not (iSide = 1)), -1.0E+13) Is Nothing))
 
 
                     '***************************
@@ -943,7 +943,7 @@ NoDitch:
                     '*----------------------------------------------------
                     'Below surface or last layer reached. Find the daylight.
                     '*----------------------------------------------------
-                    If Not corridorState.IsAboveSurface(herringboneTargetSurfaceolyID, alignmentObjectID, oPoint) Or iStepCounter = SAParamFromFile(2).StepNum And SAParamFromFile(2).isInfinity = False Then
+                    If Not corridorState.IsAboveSurface(targetSurfaceID, alignmentObjectID, oPoint) Or iStepCounter = SAParamFromFile(2).StepNum And SAParamFromFile(2).isInfinity = False Then
                         '*-----------------------------------------------------------------------
                         'IsActualDaylightUseFixedSlope is true, referring config file for fill setion
                         '*-----------------------------------------------------------------------
@@ -953,7 +953,7 @@ NoDitch:
                             Try
                                 ' The slope is negated so the projection runs downhill from the
                                 ' step start.
-                                oDaylightPoint = corridorState.IntersectSurface(herringboneTargetSurfaceolyID, alignmentObjectID, dTempPoint3D, (Not (iSide = 1)), -SAParamFromFile(2).CutOrFillSlope(jIndex))
+                                oDaylightPoint = corridorState.IntersectSurface(targetSurfaceID, alignmentObjectID, dTempPoint3D, (Not (iSide = 1)), -SAParamFromFile(2).CutOrFillSlope(jIndex))
                             Catch ex As Exception
                                 oDaylightPoint = Nothing
 
@@ -971,10 +971,10 @@ NoDitch:
                             ' same slot counts: 2 for a bench without a ditch, 5 with a ditch, 1
                             ' without a bench.
                             If iStepCounter <> 1 AndAlso Math.Abs(oDaylightPoint.Elevation - dTempPoint3D.Elevation) < dMinFillHeight Then
-                                If bFlagDaylightHasBench(iStepCounter - 1) = False And bFlagBenchHasBeenCreated(iStepCounter - 1) = True Then
+                                If bFlagDaylightHasDitch(iStepCounter - 1) = False And bFlagBenchHasBeenCreated(iStepCounter - 1) = True Then
                                     ReDim Preserve dHorzArray(UBound(dHorzArray) - 2)
                                     ReDim Preserve dVertArray(UBound(dVertArray) - 2)
-                                ElseIf bFlagDaylightHasBench(iStepCounter - 1) = True And bFlagBenchHasBeenCreated(iStepCounter - 1) = True Then
+                                ElseIf bFlagDaylightHasDitch(iStepCounter - 1) = True And bFlagBenchHasBeenCreated(iStepCounter - 1) = True Then
                                     ReDim Preserve dHorzArray(UBound(dHorzArray) - 5)
                                     ReDim Preserve dVertArray(UBound(dVertArray) - 5)
                                 Else
@@ -986,9 +986,9 @@ NoDitch:
                                 dTempPoint3D.Offset = dHorzArray((UBound(dHorzArray)) - 1) + oOriginPoint.Offset
                                 Try
                                     If iStepCounter > jIndex Then
-                                        oDaylightPoint = corridorState.IntersectSurface(herringboneTargetSurfaceolyID, alignmentObjectID, dTempPoint3D, (Not (iSide = 1)), -SAParamFromFile(2).CutOrFillSlope(jIndex))
+                                        oDaylightPoint = corridorState.IntersectSurface(targetSurfaceID, alignmentObjectID, dTempPoint3D, (Not (iSide = 1)), -SAParamFromFile(2).CutOrFillSlope(jIndex))
                                     Else
-                                        oDaylightPoint = corridorState.IntersectSurface(herringboneTargetSurfaceolyID, alignmentObjectID, dTempPoint3D, (Not (iSide = 1)), -SAParamFromFile(2).CutOrFillSlope(jIndex - 1))
+                                        oDaylightPoint = corridorState.IntersectSurface(targetSurfaceID, alignmentObjectID, dTempPoint3D, (Not (iSide = 1)), -SAParamFromFile(2).CutOrFillSlope(jIndex - 1))
                                     End If
 
                                 Catch ex As Exception
@@ -1005,7 +1005,7 @@ NoDitch:
                                 End If
                             End If
 
-                            bFlagDaylightHasBench(iStepCounter) = False
+                            bFlagDaylightHasDitch(iStepCounter) = False
                             bFlagBenchHasBeenCreated(iStepCounter) = False
                             iStepCounter = iStepCounter + 1
                         Else
@@ -1014,7 +1014,7 @@ NoDitch:
                             Try
                                 ' Fixed-slope variant: both the first projection and the fallback
                                 ' use the negated ActualDaylightFixedSlope.
-                                oDaylightPoint = corridorState.IntersectSurface(herringboneTargetSurfaceolyID, alignmentObjectID, dTempPoint3D, (Not (iSide = 1)), -SAParamFromFile(2).ActualDaylightFixedSlope)
+                                oDaylightPoint = corridorState.IntersectSurface(targetSurfaceID, alignmentObjectID, dTempPoint3D, (Not (iSide = 1)), -SAParamFromFile(2).ActualDaylightFixedSlope)
                             Catch ex As Exception
                                 oDaylightPoint = Nothing
                             End Try
@@ -1029,10 +1029,10 @@ NoDitch:
 
                             If iStepCounter <> 1 AndAlso Math.Abs(oDaylightPoint.Elevation - dTempPoint3D.Elevation) < dMinFillHeight Then
 
-                                If bFlagDaylightHasBench(iStepCounter - 1) = False And bFlagBenchHasBeenCreated(iStepCounter - 1) = True Then
+                                If bFlagDaylightHasDitch(iStepCounter - 1) = False And bFlagBenchHasBeenCreated(iStepCounter - 1) = True Then
                                     ReDim Preserve dHorzArray(UBound(dHorzArray) - 2)
                                     ReDim Preserve dVertArray(UBound(dVertArray) - 2)
-                                ElseIf bFlagDaylightHasBench(iStepCounter - 1) = True And bFlagBenchHasBeenCreated(iStepCounter - 1) = True Then
+                                ElseIf bFlagDaylightHasDitch(iStepCounter - 1) = True And bFlagBenchHasBeenCreated(iStepCounter - 1) = True Then
                                     ReDim Preserve dHorzArray(UBound(dHorzArray) - 5)
                                     ReDim Preserve dVertArray(UBound(dVertArray) - 5)
                                 Else
@@ -1044,7 +1044,7 @@ NoDitch:
                                 dTempPoint3D.Offset = dHorzArray((UBound(dHorzArray)) - 1) + oOriginPoint.Offset
 
                                 Try
-                                    oDaylightPoint = corridorState.IntersectSurface(herringboneTargetSurfaceolyID, alignmentObjectID, dTempPoint3D, (Not (iSide = 1)), -SAParamFromFile(2).ActualDaylightFixedSlope)
+                                    oDaylightPoint = corridorState.IntersectSurface(targetSurfaceID, alignmentObjectID, dTempPoint3D, (Not (iSide = 1)), -SAParamFromFile(2).ActualDaylightFixedSlope)
                                 Catch ex As Exception
                                     oDaylightPoint = Nothing
                                 End Try
@@ -1058,7 +1058,7 @@ NoDitch:
                                     Exit Sub
                                 End If
                             End If
-                            bFlagDaylightHasBench(iStepCounter) = False
+                            bFlagDaylightHasDitch(iStepCounter) = False
                             bFlagBenchHasBeenCreated(iStepCounter) = False
                             iStepCounter = iStepCounter + 1
 
@@ -1093,7 +1093,7 @@ NoDitch:
                             '*---------------------------------------------
                             '*Create bench point and check above surface or not.
                             '*---------------------------------------------
-                            If Not corridorState.IsAboveSurface(herringboneTargetSurfaceolyID, alignmentObjectID, oPoint) Then
+                            If Not corridorState.IsAboveSurface(targetSurfaceID, alignmentObjectID, oPoint) Then
                                 '*---------------------------------------------
                                 'bench point is below surface
                                 '*---------------------------------------------
@@ -1103,7 +1103,7 @@ NoDitch:
                                     ' surface first. Its crossing becomes the daylight and the
                                     ' fill ends on the bench. Unlike cut, a ditch can still be
                                     ' placed on this shortened bench.
-                                    oDaylightPoint = corridorState.IntersectSurface(herringboneTargetSurfaceolyID, alignmentObjectID, dTempPoint3D, (Not (iSide = 1)), SAParamFromFile(2).BenchSlope(jIndex))
+                                    oDaylightPoint = corridorState.IntersectSurface(targetSurfaceID, alignmentObjectID, dTempPoint3D, (Not (iSide = 1)), SAParamFromFile(2).BenchSlope(jIndex))
                                 Catch ex As Exception
                                     oDaylightPoint = Nothing
                                 End Try
@@ -1116,7 +1116,7 @@ NoDitch:
                                     Utilities.RecordError(corridorState, Runtime.CorridorError.SurfaceSolveFailure, "", "DaylightWithExternalFile")
                                     Exit Sub
                                 End If
-                                bFlagDaylightHasBench(iStepCounter) = False
+                                bFlagDaylightHasDitch(iStepCounter) = False
                                 If SAParamFromFile(2).DitchExistence(jIndex) Then
                                     '-------------------------------------------------
                                     Dim originalDitchIn As New PointInMem()
@@ -1198,7 +1198,7 @@ NoDitch:
                                     dVertArray(UBound(dVertArray) - 1) = newDitchBottomOut.Elevation - oOriginPoint.Elevation
                                     dHorzArray(UBound(dHorzArray)) = originalDitchOut.Offset - oOriginPoint.Offset
                                     dVertArray(UBound(dVertArray)) = originalDitchOut.Elevation - oOriginPoint.Elevation
-                                    bFlagDaylightHasBench(iStepCounter) = True
+                                    bFlagDaylightHasDitch(iStepCounter) = True
                                 End If
 ' Failed ditch tests jump here, leaving only the bench and its daylight point before the fill
 ' ends.
@@ -1212,7 +1212,7 @@ NoDitchFill:    '* Now, if bench point is below surface or equal to bench slope
                                 ' from it with the next row.
                                 dHorzArray(UBound(dHorzArray)) = oPoint.Offset - oOriginPoint.Offset
                                 dVertArray(UBound(dVertArray)) = oPoint.Elevation - oOriginPoint.Elevation
-                                bFlagDaylightHasBench(iStepCounter) = False
+                                bFlagDaylightHasDitch(iStepCounter) = False
                                 If SAParamFromFile(2).DitchExistence(jIndex) Then
                                     '-------------------------------------------------
                                     Dim originalDitchIn As New PointInMem()
@@ -1292,7 +1292,7 @@ NoDitchFill:    '* Now, if bench point is below surface or equal to bench slope
 
 
                                     '----------------------------------------------------
-                                    bFlagDaylightHasBench(iStepCounter) = True
+                                    bFlagDaylightHasDitch(iStepCounter) = True
                                 End If
 NoDitchFill2:
                             End If
@@ -1307,9 +1307,9 @@ NoDitchFill2:
 
                         iStepCounter = iStepCounter + 1
 
-                        ReDim Preserve bFlagDaylightHasBench(UBound(bFlagDaylightHasBench) + 1)
+                        ReDim Preserve bFlagDaylightHasDitch(UBound(bFlagDaylightHasDitch) + 1)
                         ReDim Preserve bFlagBenchHasBeenCreated(UBound(bFlagBenchHasBeenCreated) + 1)
-                        bFlagDaylightHasBench(UBound(bFlagDaylightHasBench)) = False
+                        bFlagDaylightHasDitch(UBound(bFlagDaylightHasDitch)) = False
                         bFlagBenchHasBeenCreated(UBound(bFlagBenchHasBeenCreated)) = False
 
 
@@ -1332,10 +1332,9 @@ NoDitchFill2:
             iParamsDouble.Add("MaterialThickness", dMaterialThickness)
             iParamsString.Add("MaterialName", sMaterialName)
 
-            ' bFlagBenchHasBeenCreated is passed as the bench flags and bFlagDaylightHasBench as
-            ' the ditch flags. bFlagDaylightHasBench is set True only where a ditch's points were
-            ' added for a step.
-            AddCodeForPointAndLink(corridorState, iStepCounter, dHorzArray, dVertArray, bFlagBenchHasBeenCreated, bFlagDaylightHasBench, eFilOrCut)
+            ' bFlagBenchHasBeenCreated is passed as the bench flags and bFlagDaylightHasDitch as
+            ' the ditch flags.
+            AddCodeForPointAndLink(corridorState, iStepCounter, dHorzArray, dVertArray, bFlagBenchHasBeenCreated, bFlagDaylightHasDitch, eFilOrCut)
         End If
     End Sub
 
@@ -1355,10 +1354,10 @@ NoDitchFill2:
                                    ByRef eFilOrCut As Utilities.FillOrCut)
 
 
-        Const dummyArray1Size As Integer = 11
-        Const dummyArray2Size As Integer = 8
-        Dim sPointCode(dummyArray1Size, 1) As String
-        Dim sLinkCode(dummyArray2Size, 1) As String
+        Const lastPointCodeRow As Integer = 11
+        Const lastLinkCodeRow As Integer = 8
+        Dim sPointCode(lastPointCodeRow, 1) As String
+        Dim sLinkCode(lastLinkCodeRow, 1) As String
 
 
         '********************
@@ -1375,8 +1374,8 @@ NoDitchFill2:
 
         Dim oPointMaterialLeft As Point
         Dim oPointMaterialRight As Point
-        ' Holds the four links of one lining shape, not points; it is refilled for every shape.
-        Dim oShapePointAry(3) As Link
+        ' Holds the four links of one lining shape; it is refilled for every shape.
+        Dim oShapeLinkAry(3) As Link
 
         Dim oNewLink As Link
         Dim i As Integer
@@ -1589,21 +1588,21 @@ NoDitchFill2:
                     ' Datum code, and back up to its start. oLinkPointArray is borrowed to build
                     ' them and is restored afterwards, so the next link still starts at this
                     ' link's end.
-                    oShapePointAry(0) = oNewLink
+                    oShapeLinkAry(0) = oNewLink
                     oLinkPointArray(0) = oNewLink.Points(1)
 
                     oLinkPointArray(1) = oPointMaterialRight
-                    oShapePointAry(1) = oLinks.Add(oLinkPointArray)
+                    oShapeLinkAry(1) = oLinks.Add(oLinkPointArray)
 
                     oLinkPointArray(0) = oPointMaterialRight
                     oLinkPointArray(1) = oPointMaterialLeft
-                    oShapePointAry(2) = oLinks.Add(oLinkPointArray, sLinkCode(5, 0))
+                    oShapeLinkAry(2) = oLinks.Add(oLinkPointArray, sLinkCode(5, 0))
 
                     oLinkPointArray(0) = oPointMaterialLeft
                     oLinkPointArray(1) = oNewLink.Points(0)
-                    oShapePointAry(3) = oLinks.Add(oLinkPointArray)
+                    oShapeLinkAry(3) = oLinks.Add(oLinkPointArray)
 
-                    oShapes.Add(oShapePointAry, sMaterialName)
+                    oShapes.Add(oShapeLinkAry, sMaterialName)
                     oLinkPointArray(0) = oNewLink.Points(0)
                     oLinkPointArray(1) = oNewLink.Points(1)
 
@@ -1676,21 +1675,21 @@ NoDitchFill2:
                                 End If
                             End If
 
-                            oShapePointAry(0) = oNewLink
+                            oShapeLinkAry(0) = oNewLink
                             oLinkPointArray(0) = oNewLink.Points(1)
 
                             oLinkPointArray(1) = oPointMaterialRight
-                            oShapePointAry(1) = oLinks.Add(oLinkPointArray)
+                            oShapeLinkAry(1) = oLinks.Add(oLinkPointArray)
 
                             oLinkPointArray(0) = oPointMaterialRight
                             oLinkPointArray(1) = oPointMaterialLeft
-                            oShapePointAry(2) = oLinks.Add(oLinkPointArray, sLinkCode(5, 0))
+                            oShapeLinkAry(2) = oLinks.Add(oLinkPointArray, sLinkCode(5, 0))
 
                             oLinkPointArray(0) = oPointMaterialLeft
                             oLinkPointArray(1) = oNewLink.Points(0)
-                            oShapePointAry(3) = oLinks.Add(oLinkPointArray)
+                            oShapeLinkAry(3) = oLinks.Add(oLinkPointArray)
 
-                            oShapes.Add(oShapePointAry, sMaterialName)
+                            oShapes.Add(oShapeLinkAry, sMaterialName)
 
                             oLinkPointArray(0) = oNewLink.Points(0)
                             oLinkPointArray(1) = oNewLink.Points(1)
@@ -1725,21 +1724,21 @@ NoDitchFill2:
                                 oPointMaterialRight = oPoints.Add(oLinkPointArray(1).Offset - dSide * xOffset, oLinkPointArray(1).Elevation - yOffset)
 
 
-                                oShapePointAry(0) = oNewLink
+                                oShapeLinkAry(0) = oNewLink
                                 oLinkPointArray(0) = oNewLink.Points(1)
 
                                 oLinkPointArray(1) = oPointMaterialRight
-                                oShapePointAry(1) = oLinks.Add(oLinkPointArray)
+                                oShapeLinkAry(1) = oLinks.Add(oLinkPointArray)
 
                                 oLinkPointArray(0) = oPointMaterialRight
                                 oLinkPointArray(1) = oPointMaterialLeft
-                                oShapePointAry(2) = oLinks.Add(oLinkPointArray, sLinkCode(5, 0))
+                                oShapeLinkAry(2) = oLinks.Add(oLinkPointArray, sLinkCode(5, 0))
 
                                 oLinkPointArray(0) = oPointMaterialLeft
                                 oLinkPointArray(1) = oNewLink.Points(0)
-                                oShapePointAry(3) = oLinks.Add(oLinkPointArray)
+                                oShapeLinkAry(3) = oLinks.Add(oLinkPointArray)
 
-                                oShapes.Add(oShapePointAry, sMaterialName)
+                                oShapes.Add(oShapeLinkAry, sMaterialName)
 
                                 oLinkPointArray(0) = oNewLink.Points(0)
                                 oLinkPointArray(1) = oNewLink.Points(1)
@@ -1784,21 +1783,21 @@ NoDitchFill2:
 
                                 End If
 
-                                oShapePointAry(0) = oNewLink
+                                oShapeLinkAry(0) = oNewLink
                                 oLinkPointArray(0) = oNewLink.Points(1)
 
                                 oLinkPointArray(1) = oPointMaterialRight
-                                oShapePointAry(1) = oLinks.Add(oLinkPointArray)
+                                oShapeLinkAry(1) = oLinks.Add(oLinkPointArray)
 
                                 oLinkPointArray(0) = oPointMaterialRight
                                 oLinkPointArray(1) = oPointMaterialLeft
-                                oShapePointAry(2) = oLinks.Add(oLinkPointArray, sLinkCode(5, 0))
+                                oShapeLinkAry(2) = oLinks.Add(oLinkPointArray, sLinkCode(5, 0))
 
                                 oLinkPointArray(0) = oPointMaterialLeft
                                 oLinkPointArray(1) = oNewLink.Points(0)
-                                oShapePointAry(3) = oLinks.Add(oLinkPointArray)
+                                oShapeLinkAry(3) = oLinks.Add(oLinkPointArray)
 
-                                oShapes.Add(oShapePointAry, sMaterialName)
+                                oShapes.Add(oShapeLinkAry, sMaterialName)
 
                                 oLinkPointArray(0) = oNewLink.Points(0)
                                 oLinkPointArray(1) = oNewLink.Points(1)
@@ -1868,21 +1867,21 @@ NoDitchFill2:
                                 oPointMaterialRight = oPoints.Add(oLinkPointArray(1).Offset + dSide * xOffset, oLinkPointArray(1).Elevation - yOffset)
 
 
-                                oShapePointAry(0) = oNewLink
+                                oShapeLinkAry(0) = oNewLink
                                 oLinkPointArray(0) = oNewLink.Points(1)
 
                                 oLinkPointArray(1) = oPointMaterialRight
-                                oShapePointAry(1) = oLinks.Add(oLinkPointArray)
+                                oShapeLinkAry(1) = oLinks.Add(oLinkPointArray)
 
                                 oLinkPointArray(0) = oPointMaterialRight
                                 oLinkPointArray(1) = oPointMaterialLeft
-                                oShapePointAry(2) = oLinks.Add(oLinkPointArray, sLinkCode(5, 0))
+                                oShapeLinkAry(2) = oLinks.Add(oLinkPointArray, sLinkCode(5, 0))
 
                                 oLinkPointArray(0) = oPointMaterialLeft
                                 oLinkPointArray(1) = oNewLink.Points(0)
-                                oShapePointAry(3) = oLinks.Add(oLinkPointArray)
+                                oShapeLinkAry(3) = oLinks.Add(oLinkPointArray)
 
-                                oShapes.Add(oShapePointAry, sMaterialName)
+                                oShapes.Add(oShapeLinkAry, sMaterialName)
 
                                 oLinkPointArray(0) = oNewLink.Points(0)
                                 oLinkPointArray(1) = oNewLink.Points(1)
@@ -1950,21 +1949,21 @@ NoDitchFill2:
                                 oPointMaterialRight = oPoints.Add(oLinkPointArray(1).Offset - dSide * xOffset, oLinkPointArray(1).Elevation - yOffset)
 
 
-                                oShapePointAry(0) = oNewLink
+                                oShapeLinkAry(0) = oNewLink
                                 oLinkPointArray(0) = oNewLink.Points(1)
 
                                 oLinkPointArray(1) = oPointMaterialRight
-                                oShapePointAry(1) = oLinks.Add(oLinkPointArray)
+                                oShapeLinkAry(1) = oLinks.Add(oLinkPointArray)
 
                                 oLinkPointArray(0) = oPointMaterialRight
                                 oLinkPointArray(1) = oPointMaterialLeft
-                                oShapePointAry(2) = oLinks.Add(oLinkPointArray, sLinkCode(5, 0))
+                                oShapeLinkAry(2) = oLinks.Add(oLinkPointArray, sLinkCode(5, 0))
 
                                 oLinkPointArray(0) = oPointMaterialLeft
                                 oLinkPointArray(1) = oNewLink.Points(0)
-                                oShapePointAry(3) = oLinks.Add(oLinkPointArray)
+                                oShapeLinkAry(3) = oLinks.Add(oLinkPointArray)
 
-                                oShapes.Add(oShapePointAry, sMaterialName)
+                                oShapes.Add(oShapeLinkAry, sMaterialName)
 
                                 oLinkPointArray(0) = oNewLink.Points(0)
                                 oLinkPointArray(1) = oNewLink.Points(1)
@@ -2005,21 +2004,21 @@ NoDitchFill2:
 
                                 End If
 
-                                oShapePointAry(0) = oNewLink
+                                oShapeLinkAry(0) = oNewLink
                                 oLinkPointArray(0) = oNewLink.Points(1)
 
                                 oLinkPointArray(1) = oPointMaterialRight
-                                oShapePointAry(1) = oLinks.Add(oLinkPointArray)
+                                oShapeLinkAry(1) = oLinks.Add(oLinkPointArray)
 
                                 oLinkPointArray(0) = oPointMaterialRight
                                 oLinkPointArray(1) = oPointMaterialLeft
-                                oShapePointAry(2) = oLinks.Add(oLinkPointArray, sLinkCode(5, 0))
+                                oShapeLinkAry(2) = oLinks.Add(oLinkPointArray, sLinkCode(5, 0))
 
                                 oLinkPointArray(0) = oPointMaterialLeft
                                 oLinkPointArray(1) = oNewLink.Points(0)
-                                oShapePointAry(3) = oLinks.Add(oLinkPointArray)
+                                oShapeLinkAry(3) = oLinks.Add(oLinkPointArray)
 
-                                oShapes.Add(oShapePointAry, sMaterialName)
+                                oShapes.Add(oShapeLinkAry, sMaterialName)
 
                                 oLinkPointArray(0) = oNewLink.Points(0)
                                 oLinkPointArray(1) = oNewLink.Points(1)
@@ -2046,21 +2045,21 @@ NoDitchFill2:
                                 oPointMaterialRight = oPoints.Add(oLinkPointArray(1).Offset + dSide * xOffset, oLinkPointArray(1).Elevation - yOffset)
 
 
-                                oShapePointAry(0) = oNewLink
+                                oShapeLinkAry(0) = oNewLink
                                 oLinkPointArray(0) = oNewLink.Points(1)
 
                                 oLinkPointArray(1) = oPointMaterialRight
-                                oShapePointAry(1) = oLinks.Add(oLinkPointArray)
+                                oShapeLinkAry(1) = oLinks.Add(oLinkPointArray)
 
                                 oLinkPointArray(0) = oPointMaterialRight
                                 oLinkPointArray(1) = oPointMaterialLeft
-                                oShapePointAry(2) = oLinks.Add(oLinkPointArray, sLinkCode(5, 0))
+                                oShapeLinkAry(2) = oLinks.Add(oLinkPointArray, sLinkCode(5, 0))
 
                                 oLinkPointArray(0) = oPointMaterialLeft
                                 oLinkPointArray(1) = oNewLink.Points(0)
-                                oShapePointAry(3) = oLinks.Add(oLinkPointArray)
+                                oShapeLinkAry(3) = oLinks.Add(oLinkPointArray)
 
-                                oShapes.Add(oShapePointAry, sMaterialName)
+                                oShapes.Add(oShapeLinkAry, sMaterialName)
 
                                 oLinkPointArray(0) = oNewLink.Points(0)
                                 oLinkPointArray(1) = oNewLink.Points(1)
@@ -2154,21 +2153,21 @@ NoDitchFill2:
                                 End If
                             End If
 
-                            oShapePointAry(0) = oNewLink
+                            oShapeLinkAry(0) = oNewLink
                             oLinkPointArray(0) = oNewLink.Points(1)
 
                             oLinkPointArray(1) = oPointMaterialRight
-                            oShapePointAry(1) = oLinks.Add(oLinkPointArray)
+                            oShapeLinkAry(1) = oLinks.Add(oLinkPointArray)
 
                             oLinkPointArray(0) = oPointMaterialRight
                             oLinkPointArray(1) = oPointMaterialLeft
-                            oShapePointAry(2) = oLinks.Add(oLinkPointArray, sLinkCode(5, 0))
+                            oShapeLinkAry(2) = oLinks.Add(oLinkPointArray, sLinkCode(5, 0))
 
                             oLinkPointArray(0) = oPointMaterialLeft
                             oLinkPointArray(1) = oNewLink.Points(0)
-                            oShapePointAry(3) = oLinks.Add(oLinkPointArray)
+                            oShapeLinkAry(3) = oLinks.Add(oLinkPointArray)
 
-                            oShapes.Add(oShapePointAry, sMaterialName)
+                            oShapes.Add(oShapeLinkAry, sMaterialName)
 
                             oLinkPointArray(0) = oNewLink.Points(0)
                             oLinkPointArray(1) = oNewLink.Points(1)
