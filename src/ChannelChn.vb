@@ -367,10 +367,10 @@ Public Class ChannelChn
             ' left, 2 top right, 3 outer right. 5 and 12 are the lower back corners of the
             ' right and left linings. 6 to 11 are block corners.
             Dim pointArray(14) As Point
-            Dim bench1PointInMem As PointInMem = New PointInMem
-            Dim cush2PointInMem As PointInMem = New PointInMem
-            Dim bench2PointInMem As PointInMem = New PointInMem
-            Dim bench2PointInMem3 As PointInMem = New PointInMem
+            Dim leftBendPointInMem As PointInMem = New PointInMem
+            Dim cush2LeftPointInMem As PointInMem = New PointInMem
+            Dim cush2RightPointInMem As PointInMem = New PointInMem
+            Dim rightBendPointInMem As PointInMem = New PointInMem
 
             Dim offsetArray(9) As Double
             Dim elevationArray(9) As Double
@@ -443,14 +443,14 @@ Public Class ChannelChn
             ' The cushion under the bottom lies CutCushionD below the top of the slab
             ' underside at +/-(BottomW / 2 - RetainBlockW). With the defaults its line is
             ' level at -0.08 - 0.2 = -0.28.
-            cush2PointInMem.Offset = pointArray(9).Offset
-            cush2PointInMem.Elevation = pointArray(9).Elevation - CutCushionD
-            bench2PointInMem.Offset = pointArray(8).Offset
-            bench2PointInMem.Elevation = pointArray(8).Elevation - CutCushionD
+            cush2LeftPointInMem.Offset = pointArray(9).Offset
+            cush2LeftPointInMem.Elevation = pointArray(9).Elevation - CutCushionD
+            cush2RightPointInMem.Offset = pointArray(8).Offset
+            cush2RightPointInMem.Elevation = pointArray(8).Elevation - CutCushionD
 
-            Dim cush2Point2D As Point2d = New Point2d(cush2PointInMem.Offset, cush2PointInMem.Elevation)
-            Dim bench2Point2D As Point2d = New Point2d(bench2PointInMem.Offset, bench2PointInMem.Elevation)
-            Dim cush2Line2d As Line2d = New Line2d(cush2Point2D, bench2Point2D)
+            Dim cush2LeftPoint2D As Point2d = New Point2d(cush2LeftPointInMem.Offset, cush2LeftPointInMem.Elevation)
+            Dim cush2RightPoint2D As Point2d = New Point2d(cush2RightPointInMem.Offset, cush2RightPointInMem.Elevation)
+            Dim cush2Line2d As Line2d = New Line2d(cush2LeftPoint2D, cush2RightPoint2D)
 
             ' right side lining
             ReDim offsetArray(4)
@@ -500,30 +500,30 @@ Public Class ChannelChn
 
             pointArray(5) = pointArray1(3)
 
-            Dim circle2dLine3d As Point2d = New Point2d(pointArray1(3).Offset, pointArray1(3).Elevation)
-            Dim circle2dLine3dClick As Point2d = New Point2d(pointArray1(2).Offset, pointArray1(2).Elevation)
+            Dim liningLowerBackPoint2d As Point2d = New Point2d(pointArray1(3).Offset, pointArray1(3).Elevation)
+            Dim liningUpperBackPoint2d As Point2d = New Point2d(pointArray1(2).Offset, pointArray1(2).Elevation)
 
-            Dim tmpline2d As Line2d = New Line2d(circle2dLine3d, circle2dLine3dClick)
+            Dim tmpline2d As Line2d = New Line2d(liningLowerBackPoint2d, liningUpperBackPoint2d)
 
             ' The arc's end point lies CutCushionD from the lower back corner of the lining,
             ' at right angles to its back face, on the side away from the channel. With the
             ' defaults, (10.5, -0.224) moves to about (10.68, -0.31).
-            Dim tmpArc2d As CircularArc2d = New CircularArc2d(circle2dLine3d, CutCushionD, 0.0, Math.PI / 2.0, tmpline2d.Direction, True)
+            Dim tmpArc2d As CircularArc2d = New CircularArc2d(liningLowerBackPoint2d, CutCushionD, 0.0, Math.PI / 2.0, tmpline2d.Direction, True)
 
 
-            bench2PointInMem3.Offset = tmpArc2d.EndPoint.X
-            bench2PointInMem3.Elevation = tmpArc2d.EndPoint.Y
+            rightBendPointInMem.Offset = tmpArc2d.EndPoint.X
+            rightBendPointInMem.Elevation = tmpArc2d.EndPoint.Y
 
 
-            ' bendLine is the lining's back face moved CutCushionD outward. It is the outer
+            ' rightBendLine is the lining's back face moved CutCushionD outward. It is the outer
             ' face of the cushion behind the lining.
-            Dim bendLine As Line2d = New Line2d(New Point2d(bench2PointInMem3.Offset, bench2PointInMem3.Elevation), tmpline2d.Direction)
+            Dim rightBendLine As Line2d = New Line2d(New Point2d(rightBendPointInMem.Offset, rightBendPointInMem.Elevation), tmpline2d.Direction)
 
 
-            ' SideSlope > 0 keeps bendLine from being level, so it meets the level cushion
+            ' SideSlope > 0 keeps rightBendLine from being level, so it meets the level cushion
             ' line in exactly one point. The defaults give topRightPoint at about (10.70,
             ' -0.28).
-            point2dArray = cush2Line2d.IntersectWith(bendLine)
+            point2dArray = cush2Line2d.IntersectWith(rightBendLine)
 
             pointArray(2) = pointCollection.Add(point2dArray(0).X, point2dArray(0).Y, "")
             Dim topRightPoint As Point = pointArray(2)
@@ -572,26 +572,26 @@ Public Class ChannelChn
 
             pointArray(12) = pointArray1(3)
 
-            circle2dLine3d = New Point2d(pointArray1(3).Offset, pointArray1(3).Elevation)
-            circle2dLine3dClick = New Point2d(pointArray1(2).Offset, pointArray1(2).Elevation)
+            liningLowerBackPoint2d = New Point2d(pointArray1(3).Offset, pointArray1(3).Elevation)
+            liningUpperBackPoint2d = New Point2d(pointArray1(2).Offset, pointArray1(2).Elevation)
 
-            tmpline2d = New Line2d(circle2dLine3d, circle2dLine3dClick)
+            tmpline2d = New Line2d(liningLowerBackPoint2d, liningUpperBackPoint2d)
 
             ' The negative end angle turns the other way from the right side, so the offset
             ' point again falls away from the channel.
-            tmpArc2d = New CircularArc2d(circle2dLine3d, CutCushionD, 0.0, -Math.PI / 2.0, tmpline2d.Direction, True)
+            tmpArc2d = New CircularArc2d(liningLowerBackPoint2d, CutCushionD, 0.0, -Math.PI / 2.0, tmpline2d.Direction, True)
 
 
-            bench1PointInMem.Offset = tmpArc2d.EndPoint.X
-            bench1PointInMem.Elevation = tmpArc2d.EndPoint.Y
+            leftBendPointInMem.Offset = tmpArc2d.EndPoint.X
+            leftBendPointInMem.Elevation = tmpArc2d.EndPoint.Y
 
 
-            Dim cush2Line2d1 As Line2d = New Line2d(New Point2d(bench1PointInMem.Offset, bench1PointInMem.Elevation), tmpline2d.Direction)
+            Dim leftBendLine As Line2d = New Line2d(New Point2d(leftBendPointInMem.Offset, leftBendPointInMem.Elevation), tmpline2d.Direction)
 
 
             ' Both cushion side lines cut the same level line under the bottom. The defaults
             ' give topLeftPoint at about (-10.70, -0.28).
-            point2dArray = cush2Line2d.IntersectWith(cush2Line2d1)
+            point2dArray = cush2Line2d.IntersectWith(leftBendLine)
 
             pointArray(1) = pointCollection.Add(point2dArray(0).X, point2dArray(0).Y, "")
             Dim topLeftPoint As Point = pointArray(1)
@@ -687,14 +687,14 @@ Public Class ChannelChn
 
             ' right bend Point
 
-            Dim circle2dLine4d As Point2d = New Point2d(pointArray1(4).Offset, pointArray1(4).Elevation)
-            Dim circle2dLine4dClick As Point2d = New Point2d(pointArray1(5).Offset, pointArray1(5).Elevation)
+            Dim rightPaveBottomInnerPoint2d As Point2d = New Point2d(pointArray1(4).Offset, pointArray1(4).Elevation)
+            Dim rightPaveBottomOuterPoint2d As Point2d = New Point2d(pointArray1(5).Offset, pointArray1(5).Elevation)
 
-            Dim line2d4 As Line2d = New Line2d(circle2dLine4d, circle2dLine4dClick)
+            Dim rightPaveBottomLine2d As Line2d = New Line2d(rightPaveBottomInnerPoint2d, rightPaveBottomOuterPoint2d)
 
             ' The cushion behind the lining stops at the underside of the lower pave layer.
             ' The defaults give cushionOuterRightPoint at about (15.71, 9.74).
-            point2dArray = bendLine.IntersectWith(line2d4)
+            point2dArray = rightBendLine.IntersectWith(rightPaveBottomLine2d)
 
             pointArray(3) = pointCollection.Add(point2dArray(0).X, point2dArray(0).Y, "")
             Dim cushionOuterRightPoint As Point = pointArray(3)
@@ -937,15 +937,15 @@ Public Class ChannelChn
 
             ' left bend Point
 
-            Dim circle2dLine5d As Point2d = New Point2d(pointArray1(4).Offset, pointArray1(4).Elevation)
-            Dim circle2dLine5dClick As Point2d = New Point2d(pointArray1(5).Offset, pointArray1(5).Elevation)
+            Dim leftPaveBottomInnerPoint2d As Point2d = New Point2d(pointArray1(4).Offset, pointArray1(4).Elevation)
+            Dim leftPaveBottomOuterPoint2d As Point2d = New Point2d(pointArray1(5).Offset, pointArray1(5).Elevation)
 
-            Dim line2d5 As Line2d = New Line2d(circle2dLine5d, circle2dLine5dClick)
+            Dim leftPaveBottomLine2d As Line2d = New Line2d(leftPaveBottomInnerPoint2d, leftPaveBottomOuterPoint2d)
 
 
             ' The left cushion side line meets the underside of the left lower pave layer, at
             ' about (-15.71, 9.74) with the defaults.
-            point2dArray = cush2Line2d1.IntersectWith(line2d5)
+            point2dArray = leftBendLine.IntersectWith(leftPaveBottomLine2d)
 
             pointArray(0) = pointCollection.Add(point2dArray(0).X, point2dArray(0).Y, "")
             Dim cushionOuterLeftPoint As Point = pointArray(0)
@@ -1135,10 +1135,10 @@ Public Class ChannelChn
             Dim cushionLink As Link
             ' All four flags start False, so in Layout mode every cushion link is drawn full
             ' length.
-            Dim tmp1 As Boolean = False
-            Dim tmp2 As Boolean = False
-            Dim tmp3 As Boolean = False
-            Dim tmp4 As Boolean = False
+            Dim cushionOuterLeftAbove As Boolean = False
+            Dim topLeftAbove As Boolean = False
+            Dim topRightAbove As Boolean = False
+            Dim cushionOuterRightAbove As Boolean = False
             tmpPointInMem.Station = corridorState.CurrentStation
 
             If Not corridorState.Mode = CorridorMode.Layout Then
@@ -1149,25 +1149,25 @@ Public Class ChannelChn
                     tmpPointInMem.Offset = originPointInMem.Offset + cushionOuterLeftPoint.Offset
                     tmpPointInMem.Elevation = originPointInMem.Elevation + cushionOuterLeftPoint.Elevation
                     If corridorState.IsAboveSurface(existingSurface, stationAlignmentId, tmpPointInMem) Then
-                        tmp1 = True
+                        cushionOuterLeftAbove = True
                     End If
                     ' top left point of the cushion
                     tmpPointInMem.Offset = originPointInMem.Offset + topLeftPoint.Offset
                     tmpPointInMem.Elevation = originPointInMem.Elevation + topLeftPoint.Elevation
                     If corridorState.IsAboveSurface(existingSurface, stationAlignmentId, tmpPointInMem) Then
-                        tmp2 = True
+                        topLeftAbove = True
                     End If
                     ' top right point of the cushion
                     tmpPointInMem.Offset = originPointInMem.Offset + topRightPoint.Offset
                     tmpPointInMem.Elevation = originPointInMem.Elevation + topRightPoint.Elevation
                     If corridorState.IsAboveSurface(existingSurface, stationAlignmentId, tmpPointInMem) Then
-                        tmp3 = True
+                        topRightAbove = True
                     End If
                     ' outer right point of the cushion
                     tmpPointInMem.Offset = originPointInMem.Offset + cushionOuterRightPoint.Offset
                     tmpPointInMem.Elevation = originPointInMem.Elevation + cushionOuterRightPoint.Elevation
                     If corridorState.IsAboveSurface(existingSurface, stationAlignmentId, tmpPointInMem) Then
-                        tmp4 = True
+                        cushionOuterRightAbove = True
                     End If
 
                 Catch ' existing surface
@@ -1177,7 +1177,7 @@ Public Class ChannelChn
             End If
 
             ' link 1
-            If tmp1 = False Then
+            If cushionOuterLeftAbove = False Then
                 ' When the outer left cushion point tested False, the whole left cushion line
                 ' is drawn, whatever topLeftPoint tested.
                 Dim datumLink As Link = linkCollection.Add(cushionOuterLeftPoint, topLeftPoint, CodesSpecific.Codes.Cushion_Bottom_Left.Code, CType(2, CorridorLinkDisplay))
@@ -1186,7 +1186,7 @@ Public Class ChannelChn
                 ' When the outer end tested True and the top end tested False, only the piece
                 ' from the point returned by IntersectSurface to topLeftPoint is drawn. When
                 ' both tested True, nothing is drawn on this side.
-                If tmp2 = False Then
+                If topLeftAbove = False Then
                     Dim intPoint As IPoint = Nothing
                     Dim ToptrianglePoint As Point
 
@@ -1214,7 +1214,7 @@ Public Class ChannelChn
             End If
 
             ' link 2
-            If tmp2 = False And tmp3 = False Then
+            If topLeftAbove = False And topRightAbove = False Then
                 ' When both top points tested False, the whole level link under the bottom is
                 ' drawn.
                 cushionLink = linkCollection.Add(topLeftPoint, topRightPoint, CodesSpecific.Codes.Cushion_Bottom.Code, CType(2, CorridorLinkDisplay))
@@ -1224,7 +1224,7 @@ Public Class ChannelChn
                 ' VB evaluates And before Or, so this is true when exactly one of the two top
                 ' points tested True. When both tested True, no link is drawn under the
                 ' bottom.
-                If tmp2 = True And tmp3 = False Or tmp2 = False And tmp3 = True Then
+                If topLeftAbove = True And topRightAbove = False Or topLeftAbove = False And topRightAbove = True Then
                     Dim intPoint As IPoint = Nothing
                     Dim TopPoint As Point
 
@@ -1233,7 +1233,7 @@ Public Class ChannelChn
                         Dim existingSurface As ObjectId = paramSurfaceCollection.Value("ExistingSurface")
 
                         tmpPointInMem.Station = originPointInMem.Station
-                        If tmp2 = True Then
+                        If topLeftAbove = True Then
                             tmpPointInMem.Offset = originPointInMem.Offset + topRightPoint.Offset
                             tmpPointInMem.Elevation = originPointInMem.Elevation + topRightPoint.Elevation
                             ' The slope is 0.0 because the cushion under the bottom is level.
@@ -1251,7 +1251,7 @@ Public Class ChannelChn
                         Exit Sub
                     End Try
 
-                    If tmp2 = True Then
+                    If topLeftAbove = True Then
                         cushionLink = linkCollection.Add(TopPoint, topRightPoint, CodesSpecific.Codes.Cushion.Code, CType(2, CorridorLinkDisplay))
                     Else
                         cushionLink = linkCollection.Add(topLeftPoint, TopPoint, CodesSpecific.Codes.Cushion.Code, CType(2, CorridorLinkDisplay))
@@ -1261,12 +1261,12 @@ Public Class ChannelChn
             End If
 
             ' link 3
-            If tmp4 = False Then
+            If cushionOuterRightAbove = False Then
                 ' This mirrors link 1 on the right side.
                 Dim datumLink As Link = linkCollection.Add(topRightPoint, cushionOuterRightPoint, CodesSpecific.Codes.Cushion_Bottom_Right.Code, CType(2, CorridorLinkDisplay))
                 datumLink.Codes.Add(CodesSpecific.Codes.Datum.Code)
             Else
-                If tmp3 = False Then
+                If topRightAbove = False Then
                     Dim intPoint As IPoint = Nothing
                     Dim TopPoint As Point
 
