@@ -2229,13 +2229,13 @@ NoDitchFill2:
         ' another extension gets the file-type error.
         If IO.File.Exists(filePath) And (LCase(Path.GetExtension(filePath)) = ".txt") Then
             '-------------------
-            Dim sATxtConfigFileParser As SATxtConfigFileParser = New C3DChnStockSubassemblies.SATxtConfigFileParser(filePath, System.Text.Encoding.Default)
+            Dim configFileParser As SATxtConfigFileParser = New C3DChnStockSubassemblies.SATxtConfigFileParser(filePath, System.Text.Encoding.Default)
             ' Fields on each line are split on spaces, and the file is decoded with the system
             ' default encoding.
-            sATxtConfigFileParser.SetDelimiters(" ")
+            configFileParser.SetDelimiters(" ")
             ' lineNumber and totalLineNum are passed to the parser and then formatted into the
             ' error message when parsing fails.
-            If sATxtConfigFileParser.Parse(SAParamFromFile, corridorState, totalLineNum, lineNumber) Then
+            If configFileParser.Parse(SAParamFromFile, corridorState, totalLineNum, lineNumber) Then
                 isPassCheck = True
                 ' Both sections get the same path and write time, and only after a successful
                 ' parse. The cache check in DrawImplement compares against section 1 only.
